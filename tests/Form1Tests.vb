@@ -1,0 +1,18 @@
+Imports Xunit
+
+' Form1 as the program builds it; never shown, since its Load event opens the modal About box.
+Public Class Form1Tests
+
+    <Fact>
+    Public Sub DecodedPairFillsGPSData()
+        Using form As New GPSControlTest.Form1
+            Dim gps = CType(form.Controls("GpsControl1"), GPSControl.GPSControl)
+            gps.GPSStream(GPSStreamTests.RMC & GPSStreamTests.GGA)
+            Dim shown = form.Controls("GPSData").Text
+            Assert.StartsWith("Latitude: 4807.038" & vbNewLine & "Longitude: 01131.000" & vbNewLine, shown)
+            Assert.Contains("Altitude (meters): 545.4" & vbNewLine, shown)
+            Assert.EndsWith("Number of Satellites in Use: 08", shown)
+        End Using
+    End Sub
+
+End Class

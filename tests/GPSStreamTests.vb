@@ -1,0 +1,57 @@
+Imports Xunit
+
+' Decoding through GPSControl's public GPSStream, as Timer1 feeds it from the port.
+Public Class GPSStreamTests
+
+    Friend Const RMC As String = "$GPRMC,123519,A,4807.038,N,01131.000,E,022.4,084.4,141226,003.1,W*6A" & vbCrLf
+    Friend Const GGA As String = "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf
+
+    ' Feeds each chunk to GPSStream and returns the Status of every GPSDecoded raised.
+    Friend Shared Function Decode(ByVal gps As GPSControl.GPSControl, ByVal ParamArray chunks() As String) As List(Of Boolean)
+        Dim raised As New List(Of Boolean)
+        AddHandler gps.GPSDecoded, Sub(status) raised.Add(status)
+        For Each chunk In chunks
+            gps.GPSStream(chunk)
+        Next
+        Return raised
+    End Function
+
+    <Fact>
+    Public Sub PairRaisesGPSDecodedAndFillsProperties()
+        Dim gps As New GPSControl.GPSControl
+        Assert.Equal({True}, Decode(gps, RMC & GGA))
+        Assert.Equal("4807.038", gps.Latitude)
+        Assert.Equal("01131.000", gps.Longitude)
+        Assert.Equal("N", gps.LatitudeHemisphere)
+        Assert.Equal("E", gps.LongitudeHemisphere)
+        Assert.Equal("123519", gps.UTCTime)
+        Assert.Equal("141226", gps.UTCDate)
+        Dim local = TimeZone.CurrentTimeZone.ToLocalTime(New DateTime(2026, 12, 14, 12, 35, 19))
+        Assert.Equal(local.ToLongTimeString(), gps.LocalTime)
+        Assert.Equal(local.ToShortDateString(), gps.LocalDate)
+        Assert.Equal("084.4", gps.CourseOverGround)
+        Assert.Equal("022.4", gps.SpeedOverGround)
+        Assert.Equal(48.1173, gps.DecimalLatitude, 4)
+        Assert.Equal(11.516667, gps.DecimalLongitude, 6)
+        Assert.Equal("545.4", gps.Altitude)
+        Assert.Equal("08", gps.NumberOfSatellites)
+        Assert.True(gps.GPSFound)
+    End Sub
+
+    <Fact>
+    Public Sub PairSplitOverTwoCallsDecodesOnceBothLinesHaveEnded()
+        Dim gps As New GPSControl.GPSControl
+        Dim raised = Decode(gps, RMC & GGA.Substring(0, 30))
+        Assert.Empty(raised)
+        gps.GPSStream(GGA.Substring(30))
+        Assert.Equal({True}, raised)
+    End Sub
+
+    <Fact>
+    Public Sub BitRateOutsideTheListedRatesThrows()
+        Dim gps As New GPSControl.GPSControl
+        Assert.Throws(Of Exception)(Sub() gps.BitRate = 5000)
+        Assert.Equal(4800, gps.BitRate)
+    End Sub
+
+End Class
