@@ -17,6 +17,16 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub NoFixPairShowsTheViolation()
+        Using form As New GPSControlTest.Form1
+            CType(form.Controls("GpsControl1"), GPSControl.GPSControl).GPSStream(GPSStreamTests.NoFix)
+            Dim shown = form.Controls("GPSData").Text
+            Assert.StartsWith("GPS Status: Violation.  A valid navigation solution is not possible." & vbNewLine, shown)
+            Assert.EndsWith("Number of Satellites in Use: 03", shown)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EnableItemTurnsTheGPSOnAndOff()
         Using ports As New PortFolder(True), form As New GPSControlTest.Form1
             Dim gpsMenu = CType(CType(form.Controls("MenuStrip1"), MenuStrip).Items("EnableGPSToolStripMenuItem"), ToolStripMenuItem)

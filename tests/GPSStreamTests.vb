@@ -5,6 +5,7 @@ Public Class GPSStreamTests
 
     Friend Const RMC As String = "$GPRMC,123519,A,4807.038,N,01131.000,E,022.4,084.4,141226,003.1,W*6A" & vbCrLf
     Friend Const GGA As String = "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf
+    Friend Const NoFix As String = "$GPRMC,123519,V,,,,,,,141226,,*3E" & vbCrLf & "$GPGGA,123519,,,,,0,03,,,M,,M,,*62" & vbCrLf
 
     ' Feeds each chunk to GPSStream and returns the Status of every GPSDecoded raised.
     Friend Shared Function Decode(ByVal gps As GPSControl.GPSControl, ByVal ParamArray chunks() As String) As List(Of Boolean)
@@ -31,6 +32,8 @@ Public Class GPSStreamTests
         Assert.Equal(local.ToShortDateString(), gps.LocalDate)
         Assert.Equal("084.4", gps.CourseOverGround)
         Assert.Equal("022.4", gps.SpeedOverGround)
+        Assert.Equal("003.1", gps.MagneticVariation)
+        Assert.Equal("W", gps.MagneticVariationDirection)
         Assert.Equal(48.1173, gps.DecimalLatitude, 4)
         Assert.Equal(11.516667, gps.DecimalLongitude, 6)
         Assert.Equal("545.4", gps.Altitude)
@@ -45,6 +48,28 @@ Public Class GPSStreamTests
         Assert.Empty(raised)
         gps.GPSStream(GGA.Substring(30))
         Assert.Equal({True}, raised)
+    End Sub
+
+    <Fact>
+    Public Sub SouthAndWestAreNegativeAndAnEmptyVariationIsEmpty()
+        Dim gps As New GPSControl.GPSControl
+        Decode(gps, "$GPRMC,123520,A,3351.000,S,15112.500,W,010.0,270.0,141226,,*6A" & vbCrLf & _
+            "$GPGGA,123520,3351.000,S,15112.500,W,1,06,1.2,58.0,M,22.1,M,,*74" & vbCrLf)
+        Assert.Equal(-33.85, gps.DecimalLatitude, 6)
+        Assert.Equal(-151.208333, gps.DecimalLongitude, 6)
+        Assert.Equal("", gps.MagneticVariation)
+        Assert.Equal("", gps.MagneticVariationDirection)
+    End Sub
+
+    ' A receiver without a fix: time and date but no position, or nothing at all.
+    <Theory>
+    <InlineData(NoFix, "03")>
+    <InlineData("$GPRMC,,V,,,,,,,,,,N*53" & vbCrLf & "$GPGGA,,,,,,0,00,,,M,,M,,*66" & vbCrLf, "00")>
+    Public Sub NoFixPairRaisesGPSDecodedFalse(ByVal pair As String, ByVal satellites As String)
+        Dim gps As New GPSControl.GPSControl
+        Assert.Equal({False}, Decode(gps, pair))
+        Assert.Equal(satellites, gps.NumberOfSatellites)
+        Assert.True(gps.GPSFound)
     End Sub
 
     <Fact>

@@ -274,8 +274,9 @@ Public Class GPSControl
 
             'Build GPRMC Packet
             GPRMCPacket = InputStr.Substring(InputStr.IndexOf("GPRMC"))
-            ' The packet runs from the first GPRMC to the end of InputStr. Fields 1 to 9 are UTC
-            ' time, status, latitude, N/S, longitude, E/W, speed, course and UTC date.
+            ' The packet runs from the first GPRMC to the end of InputStr. Fields 1 to 11 are UTC
+            ' time, status, latitude, N/S, longitude, E/W, speed, course, UTC date, magnetic
+            ' variation and E/W, which the *checksum follows.
             GPRMCData = GPRMCPacket.Split(Delimiter)
 
             ' Only NumberOfSatellites, Altitude, DecimalLatitude and DecimalLongitude take this
@@ -290,19 +291,21 @@ Public Class GPSControl
                 m_SpeedOverGround = GPRMCData(7)
                 m_CourseOverGround = GPRMCData(8)
                 m_UTCDate = GPRMCData(9)
+                m_MagneticVariation = GPRMCData(10)
+                m_MagneticVariationDirection = GPRMCData(11).Split("*"c)(0)
 
-                'Convert time to local date + time
-                TimeString = m_UTCTime.Substring(0, 2) & ":" & m_UTCTime.Substring(2, 2) & ":" & m_UTCTime.Substring(4, 2)
-
-                ' Builds month, day, year from the ddmmyy field using the culture's separator, so
-                ' "ddmmyy" becomes "mm/dd/20yy". Only years 2000 to 2099 can come out of this.
-                TDateString = m_UTCDate.Substring(2, 2) & m_DateSeparator & m_UTCDate.Substring(0, 2) & _
-                m_DateSeparator & "20" & m_UTCDate.Substring(4, 2)
-
-                ' t is a fresh local on every call. If CDate fails, t keeps its default value and
-                ' the local time and date below are computed from that value.
+                ' t is a fresh local on every call. If a field is too short or CDate fails, t keeps
+                ' its default value and the local time and date below are computed from that value.
                 Try
                     'Try required because the date and time fields may not yet hold a valid value
+                    'Convert time to local date + time
+                    TimeString = m_UTCTime.Substring(0, 2) & ":" & m_UTCTime.Substring(2, 2) & ":" & m_UTCTime.Substring(4, 2)
+
+                    ' Builds month, day, year from the ddmmyy field using the culture's separator, so
+                    ' "ddmmyy" becomes "mm/dd/20yy". Only years 2000 to 2099 can come out of this.
+                    TDateString = m_UTCDate.Substring(2, 2) & m_DateSeparator & m_UTCDate.Substring(0, 2) & _
+                    m_DateSeparator & "20" & m_UTCDate.Substring(4, 2)
+
                     t = CDate(TDateString & " " & TimeString)
                 Catch X1
                     'Ignore values that can not be converted to a date
@@ -313,16 +316,20 @@ Public Class GPSControl
                 m_LocalTime = TimeZone.CurrentTimeZone.ToLocalTime(t).ToLongTimeString()
                 m_LocalDate = TimeZone.CurrentTimeZone.ToLocalTime(t).ToShortDateString()
 
-                'Convert NMEA format ddmm.mmm into the format ddd.ddddd format required by gmaps
-                m_DecimalLat = Latitude.Substring(0, 2) + (Latitude.Substring(2) / 60)
-                ' Latitude above is read as exactly two degree digits, so "4916.45" gives 49 +
-                ' 16.45/60 = 49.274167. Longitude can have up to three degree digits, so the split
-                ' is taken two characters before the point: "12311.12" gives 123 + 11.12/60 =
-                ' 123.185333.
-                Charloc = Longitude.IndexOf(".")
-                m_DecimalLon = Longitude.Substring(0, Charloc - 2) + (Longitude.Substring(Charloc - 2) / 60)
-                ' Only longitude is given a sign here; hemisphere W makes it negative.
-                If LongitudeHemisphere = "W" Then m_DecimalLon = -1 * m_DecimalLon 'convert to West (Negative Angle)
+                ' Without a fix the position fields are empty, and the decimal values are kept.
+                If Latitude <> "" Then
+                    'Convert NMEA format ddmm.mmm into the format ddd.ddddd format required by gmaps
+                    m_DecimalLat = Latitude.Substring(0, 2) + (Latitude.Substring(2) / 60)
+                    ' Latitude above is read as exactly two degree digits, so "4916.45" gives 49 +
+                    ' 16.45/60 = 49.274167. Longitude can have up to three degree digits, so the split
+                    ' is taken two characters before the point: "12311.12" gives 123 + 11.12/60 =
+                    ' 123.185333.
+                    Charloc = Longitude.IndexOf(".")
+                    m_DecimalLon = Longitude.Substring(0, Charloc - 2) + (Longitude.Substring(Charloc - 2) / 60)
+                    ' Hemispheres S and W make the angles negative.
+                    If LatitudeHemisphere = "S" Then m_DecimalLat = -1 * m_DecimalLat 'convert to South (Negative Angle)
+                    If LongitudeHemisphere = "W" Then m_DecimalLon = -1 * m_DecimalLon 'convert to West (Negative Angle)
+                End If
 
                 'BuildGGA Packet
                 GPGGAPacket = InputStr.Substring(InputStr.IndexOf("GPGGA"))
