@@ -4,26 +4,27 @@ Imports Xunit
 ' Form1 as the program builds it; never shown, since its Load event opens the modal About box.
 Public Class Form1Tests
 
+    ' Feeds a pair to the form's GpsControl1 and returns what its GPSDecoded handler put in GPSData.
+    Private Shared Function Shown(ByVal pair As String) As String
+        Using form As New GPSControlTest.Form1
+            CType(form.Controls("GpsControl1"), GPSControl.GPSControl).GPSStream(pair)
+            Return form.Controls("GPSData").Text
+        End Using
+    End Function
+
     <Fact>
     Public Sub DecodedPairFillsGPSData()
-        Using form As New GPSControlTest.Form1
-            Dim gps = CType(form.Controls("GpsControl1"), GPSControl.GPSControl)
-            gps.GPSStream(GPSStreamTests.RMC & GPSStreamTests.GGA)
-            Dim shown = form.Controls("GPSData").Text
-            Assert.StartsWith("Latitude: 4807.038" & vbNewLine & "Longitude: 01131.000" & vbNewLine, shown)
-            Assert.Contains("Altitude (meters): 545.4" & vbNewLine, shown)
-            Assert.EndsWith("Number of Satellites in Use: 08", shown)
-        End Using
+        Dim text = Shown(GPSStreamTests.RMC & GPSStreamTests.GGA)
+        Assert.StartsWith("Latitude: 4807.038" & vbNewLine & "Longitude: 01131.000" & vbNewLine, text)
+        Assert.Contains("Altitude (meters): 545.4" & vbNewLine, text)
+        Assert.EndsWith("Number of Satellites in Use: 08", text)
     End Sub
 
     <Fact>
     Public Sub NoFixPairShowsTheViolation()
-        Using form As New GPSControlTest.Form1
-            CType(form.Controls("GpsControl1"), GPSControl.GPSControl).GPSStream(GPSStreamTests.NoFix)
-            Dim shown = form.Controls("GPSData").Text
-            Assert.StartsWith("GPS Status: Violation.  A valid navigation solution is not possible." & vbNewLine, shown)
-            Assert.EndsWith("Number of Satellites in Use: 03", shown)
-        End Using
+        Dim text = Shown(GPSStreamTests.NoFix)
+        Assert.StartsWith("GPS Status: Violation.  A valid navigation solution is not possible." & vbNewLine, text)
+        Assert.EndsWith("Number of Satellites in Use: 03", text)
     End Sub
 
     <Fact>

@@ -7,8 +7,7 @@ Public Class GPSEnableTests
     Public Sub EnableFindsTheReceiverAndDisableClosesIt()
         Using New PortFolder(True)
             Dim gps As New GPSControl.GPSControl
-            Dim raised As New List(Of Boolean)
-            AddHandler gps.GPSDecoded, Sub(status) raised.Add(status)
+            Dim raised = GPSStreamTests.Raised(gps)
             Assert.True(gps.GPSEnable(True))
             Assert.Equal("GPS Using COM 3", gps.GPSPortData)
             Assert.Equal({True}, raised)

@@ -7,14 +7,20 @@ Public Class GPSStreamTests
     Friend Const GGA As String = "$GPGGA,123519,4807.038,N,01131.000,E,1,08,0.9,545.4,M,46.9,M,,*47" & vbCrLf
     Friend Const NoFix As String = "$GPRMC,123519,V,,,,,,,141226,,*3E" & vbCrLf & "$GPGGA,123519,,,,,0,03,,,M,,M,,*62" & vbCrLf
 
+    ' Collects the Status of every GPSDecoded that gps raises from now on.
+    Friend Shared Function Raised(ByVal gps As GPSControl.GPSControl) As List(Of Boolean)
+        Dim statuses As New List(Of Boolean)
+        AddHandler gps.GPSDecoded, Sub(status) statuses.Add(status)
+        Return statuses
+    End Function
+
     ' Feeds each chunk to GPSStream and returns the Status of every GPSDecoded raised.
     Friend Shared Function Decode(ByVal gps As GPSControl.GPSControl, ByVal ParamArray chunks() As String) As List(Of Boolean)
-        Dim raised As New List(Of Boolean)
-        AddHandler gps.GPSDecoded, Sub(status) raised.Add(status)
+        Dim statuses = Raised(gps)
         For Each chunk In chunks
             gps.GPSStream(chunk)
         Next
-        Return raised
+        Return statuses
     End Function
 
     <Fact>
