@@ -47,6 +47,23 @@ Public Class GPSStreamTests
         Assert.True(gps.GPSFound)
     End Sub
 
+    ' A day-first culture with a decimal comma reads the NMEA date and minutes as they are sent.
+    <Fact>
+    Public Sub PairDecodesTheSameInADayFirstDecimalCommaCulture()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim gps As New GPSControl.GPSControl
+            Decode(gps, RMC & GGA)
+            Dim local = TimeZone.CurrentTimeZone.ToLocalTime(New DateTime(2026, 12, 14, 12, 35, 19))
+            Assert.Equal(local.ToShortDateString(), gps.LocalDate)
+            Assert.Equal(48.1173, gps.DecimalLatitude, 4)
+            Assert.Equal(11.516667, gps.DecimalLongitude, 6)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PairSplitOverTwoCallsDecodesOnceBothLinesHaveEnded()
         Dim gps As New GPSControl.GPSControl

@@ -294,19 +294,19 @@ Public Class GPSControl
                 m_MagneticVariation = GPRMCData(10)
                 m_MagneticVariationDirection = GPRMCData(11).Split("*"c)(0)
 
-                ' t is a fresh local on every call. If a field is too short or CDate fails, t keeps
+                ' t is a fresh local on every call. If a field is too short or can't be read, t keeps
                 ' its default value and the local time and date below are computed from that value.
                 Try
                     'Try required because the date and time fields may not yet hold a valid value
                     'Convert time to local date + time
                     TimeString = m_UTCTime.Substring(0, 2) & ":" & m_UTCTime.Substring(2, 2) & ":" & m_UTCTime.Substring(4, 2)
 
-                    ' Builds month, day, year from the ddmmyy field using the culture's separator, so
-                    ' "ddmmyy" becomes "mm/dd/20yy". Only years 2000 to 2099 can come out of this.
+                    ' Builds month, day, year from the ddmmyy field, so "ddmmyy" becomes "mm/dd/20yy",
+                    ' read month first in the invariant culture. Only years 2000 to 2099 can come out.
                     TDateString = m_UTCDate.Substring(2, 2) & m_DateSeparator & m_UTCDate.Substring(0, 2) & _
                     m_DateSeparator & "20" & m_UTCDate.Substring(4, 2)
 
-                    t = CDate(TDateString & " " & TimeString)
+                    t = Date.Parse(TDateString & " " & TimeString, System.Globalization.CultureInfo.InvariantCulture)
                 Catch X1
                     'Ignore values that can not be converted to a date
                 End Try
@@ -317,15 +317,15 @@ Public Class GPSControl
                 m_LocalDate = TimeZone.CurrentTimeZone.ToLocalTime(t).ToShortDateString()
 
                 ' Without a fix the position fields are empty, and the decimal values are kept.
-                If Latitude <> "" Then
+                If Latitude <> "" AndAlso Longitude <> "" Then
                     'Convert NMEA format ddmm.mmm into the format ddd.ddddd format required by gmaps
-                    m_DecimalLat = Latitude.Substring(0, 2) + (Latitude.Substring(2) / 60)
+                    m_DecimalLat = Latitude.Substring(0, 2) + (Val(Latitude.Substring(2)) / 60)
                     ' Latitude above is read as exactly two degree digits, so "4916.45" gives 49 +
                     ' 16.45/60 = 49.274167. Longitude can have up to three degree digits, so the split
                     ' is taken two characters before the point: "12311.12" gives 123 + 11.12/60 =
                     ' 123.185333.
                     Charloc = Longitude.IndexOf(".")
-                    m_DecimalLon = Longitude.Substring(0, Charloc - 2) + (Longitude.Substring(Charloc - 2) / 60)
+                    m_DecimalLon = Longitude.Substring(0, Charloc - 2) + (Val(Longitude.Substring(Charloc - 2)) / 60)
                     ' Hemispheres S and W make the angles negative.
                     If LatitudeHemisphere = "S" Then m_DecimalLat = -1 * m_DecimalLat 'convert to South (Negative Angle)
                     If LongitudeHemisphere = "W" Then m_DecimalLon = -1 * m_DecimalLon 'convert to West (Negative Angle)
@@ -394,8 +394,8 @@ Public Class GPSControl
 
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
-        ' The separator is read once here. A later change to the culture is not picked up.
-        m_DateSeparator = System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator
+        ' The invariant culture's separator: GPSStream reads its date string in that culture.
+        m_DateSeparator = System.Globalization.CultureInfo.InvariantCulture.DateTimeFormat.DateSeparator
         GPSPortData = "GPS Not Enabled"
         With GPSSerialPort
             ' 4800 baud, one stop bit and no parity is the usual NMEA 0183 setting. Data bits stay
@@ -765,15 +765,14 @@ Public Class GPSControl
             thisEncoder = New System.Text.ASCIIEncoding()
 
             If Not (m_RxBuffer Is Nothing) AndAlso m_RxBuffer.Length > 0 Then
-                ' The lock object is the reading thread itself, the same object ReadThreadProc
-                ' locks. Taking the buffer and setting it to Nothing means each byte is returned
-                ' only once.
-                Threading.Monitor.Enter(ReadThread)
+                ' The lock object is this SerialPort, the same object ReadThreadProc locks. Taking
+                ' the buffer and setting it to Nothing means each byte is returned only once.
+                Threading.Monitor.Enter(Me)
                 'make a separate copy
                 ReDim ByteBuff(m_RxBuffer.Length - 1)
                 m_RxBuffer.CopyTo(ByteBuff, 0)
                 m_RxBuffer = Nothing
-                Threading.Monitor.Exit(ReadThread)
+                Threading.Monitor.Exit(Me)
 
                 'Convert the bytes to characters in the current
                 'encoding (ASCII in this case)
@@ -875,8 +874,9 @@ Public Class GPSControl
             Dim Index As Integer
             'initialize buffer
             Dim Buffer() As Byte = New Byte(m_RXBufferSize - 1) {}
-            ' Loops until Close sets the handle to -1; the thread is a background thread.
-            While (m_Handle <> INVALID_HANDLE_VALUE)
+            ' Loops until Close sets the handle to -1 or ReadThread no longer names this thread;
+            ' the thread is a background thread.
+            While (m_Handle <> INVALID_HANDLE_VALUE) AndAlso ReadThread Is Threading.Thread.CurrentThread
                 'increase buffer size if necessary
                 If Buffer.Length < m_RXBufferSize Then
                     ReDim Buffer(m_RXBufferSize - 1)
@@ -888,7 +888,7 @@ Public Class GPSControl
                 'Place data to be processed in m_RXBuffer
                 If DataRead > 0 Then
                     'make sure no other thread is accessing buffer
-                    Threading.Monitor.Enter(ReadThread)
+                    Threading.Monitor.Enter(Me)
                     Dim OldSize As Integer = 0
                     'record old size of buffer
                     If IsNothing(m_RxBuffer) = False Then
@@ -912,7 +912,7 @@ Public Class GPSControl
                         ReDim Preserve m_RxBuffer(OldSize + DataRead - 1)
                         Array.Copy(Buffer, 0, m_RxBuffer, OldSize, DataRead)
                     End If
-                    Threading.Monitor.Exit(ReadThread)
+                    Threading.Monitor.Exit(Me)
 
                 End If
                 'make sure everything is clear when we read each loop
