@@ -5,10 +5,10 @@ set -eu
 cd "$(dirname "$0")"
 nmea=${1:-stubs/sample.nmea}
 bash stubs/build.sh
-dotnet build -v q -nologo 002_GPSControlTest/src/GPSControlTest.vbproj
+dotnet build -v q -nologo GPSControlTest/src/GPSControlTest.vbproj
 export KERNEL32_COM_DIR=$(mktemp -d)
 export LD_LIBRARY_PATH=$PWD/stubs/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
 bash stubs/gps-receiver.sh "$nmea" &
 receiver=$!
 trap 'kill $receiver; rm -rf "$KERNEL32_COM_DIR"' EXIT
-mono 002_GPSControlTest/src/bin/Debug/net48/GPSControlTest.exe
+mono GPSControlTest/src/bin/Debug/net48/GPSControlTest.exe
