@@ -544,24 +544,19 @@ Public Class GPSControl
         End Enum
 
         ''' <summary>
-        ''' -1 means closed. Every "is open" test in this class compares against
-        ''' INVALID_HANDLE_VALUE.
+        ''' INVALID_HANDLE_VALUE (-1) means closed.
         ''' </summary>
-        Private m_Handle As Integer = -1
+        Private m_Handle As Integer = INVALID_HANDLE_VALUE
         Private m_Port As Integer = 1
         Private m_Parity As Byte = NONE
         Private m_DataBits As Byte = 8
-        ''' <summary>
-        ''' The DCB stop-bit code 0 means one stop bit (1 means 1.5, 2 means 2). NONE is used here
-        ''' only for its value of 0.
-        ''' </summary>
-        Private m_StopBits As Byte = NONE
+        Private m_StopBits As Byte = StopbitValue.STOPBITS_1
         Private m_BaudRate As Integer = RATE_9600
         ''' <summary>
-        ''' Both queue sizes are 512, the value of FINX. This size also caps m_RxBuffer.
+        ''' Both queue sizes are 512 bytes. This size also caps m_RxBuffer.
         ''' </summary>
-        Private m_TXBufferSize As Integer = FINX
-        Private m_RXBufferSize As Integer = FINX
+        Private m_TXBufferSize As Integer = 512
+        Private m_RXBufferSize As Integer = 512
         Private m_Timeout As Integer = 100
         Private m_RxBuffer As Byte()
 
@@ -595,7 +590,7 @@ Public Class GPSControl
                 ' is reconfigured at once.
                 If Value = RATE_110 Or Value = RATE_300 Or Value = RATE_600 Or Value = RATE_1200 Or Value = RATE_2400 Or Value = RATE_4800 Or Value = RATE_9600 Or Value = RATE_14400 Or Value = RATE_19200 Or Value = RATE_38400 Or Value = RATE_56000 Or Value = RATE_57600 Or Value = RATE_115200 Or Value = RATE_128000 Or Value = RATE_256000 Then
                     m_BaudRate = Value
-                    If m_Handle <> -1 Then
+                    If m_Handle <> INVALID_HANDLE_VALUE Then
                         UpdateCommState()
                     End If
                 Else
@@ -729,11 +724,11 @@ Public Class GPSControl
         Public Property StopBits() As Single
             Get
                 Select Case m_StopBits
-                    Case 0
+                    Case StopbitValue.STOPBITS_1
                         Return 1
-                    Case 1
+                    Case StopbitValue.STOPBITS_15
                         Return 1.5
-                    Case 2
+                    Case StopbitValue.STOPBITS_20
                         Return 2
                 End Select
             End Get
@@ -741,11 +736,11 @@ Public Class GPSControl
                 ' 1.5 is exactly representable as a Single, so this comparison matches.
                 Select Case Value
                     Case 1
-                        m_StopBits = NONE
+                        m_StopBits = StopbitValue.STOPBITS_1
                     Case 1.5
-                        m_StopBits = 1
+                        m_StopBits = StopbitValue.STOPBITS_15
                     Case 2
-                        m_StopBits = 2
+                        m_StopBits = StopbitValue.STOPBITS_20
                     Case Else
                         Throw New Exception("Invalid number of stop bits.")
                 End Select
@@ -823,11 +818,11 @@ Public Class GPSControl
             End Select
             Select Case stopbits
                 Case 1.5
-                    m_StopBits = 1
+                    m_StopBits = StopbitValue.STOPBITS_15
                 Case 2
-                    m_StopBits = 2
+                    m_StopBits = StopbitValue.STOPBITS_20
                 Case Else
-                    m_StopBits = NONE
+                    m_StopBits = StopbitValue.STOPBITS_1
             End Select
             m_RTSEnable = True
             m_DTREnable = True
@@ -871,7 +866,7 @@ Public Class GPSControl
             Dim Cs As COMSTAT
             Dim ReadOverlapped As OVERLAPPED
             Dim DataRead As Integer = 0
-            Dim Index As Integer
+            Dim Err As Integer
             'initialize buffer
             Dim Buffer() As Byte = New Byte(m_RXBufferSize - 1) {}
             ' Loops until Close sets the handle to -1 or ReadThread no longer names this thread;
@@ -916,7 +911,7 @@ Public Class GPSControl
 
                 End If
                 'make sure everything is clear when we read each loop
-                ClearCommError(m_Handle, Index, Cs)
+                ClearCommError(m_Handle, Err, Cs)
                 'yield
                 Threading.Thread.Sleep(0)
             End While
@@ -964,25 +959,25 @@ Public Class GPSControl
         Private Sub SetBits(ByRef DCB As DCB)
             'Extended data bits
             'set parity
-            If m_Parity = 0 Then
-                ' These masks are 16-bit Integer literals, so each And also clears bits 16 to 31
-                ' of the flags word.
-                DCB.Bits = DCB.Bits And CInt(&HFFFD) ' disable parity
+            If m_Parity = NONE Then
+                ' These masks are Integer literals below &H10000, so each And also clears bits 16
+                ' to 31 of the flags word.
+                DCB.Bits = DCB.Bits And &HFFFD ' disable parity
             Else
                 DCB.Bits = DCB.Bits Or FPARITY
             End If
             'set hardware flow control if
             If m_EnableHardwareFlowcontrol = False Then
-                DCB.Bits = DCB.Bits And CInt(&HFFFB) 'disable CTS
+                DCB.Bits = DCB.Bits And &HFFFB 'disable CTS
                 ' &HCFFF clears bits 12 and 13, the RTS control field.
-                DCB.Bits = DCB.Bits And CInt(&HCFFF) 'disable RTS
+                DCB.Bits = DCB.Bits And &HCFFF 'disable RTS
             Else
                 DCB.Bits = DCB.Bits Or FOUTXCTSFLOW Or FRTSCONTROL
             End If
             'set software flow control
             If m_EnableSoftwareFlowcontrol = False Then
-                DCB.Bits = DCB.Bits And CInt(&HFEFF) 'disable outgoing
-                DCB.Bits = DCB.Bits And CInt(&HFDFF) 'disable incoming
+                DCB.Bits = DCB.Bits And &HFEFF 'disable outgoing
+                DCB.Bits = DCB.Bits And &HFDFF 'disable incoming
             Else
                 DCB.Bits = DCB.Bits Or FOUTX Or FINX
             End If
