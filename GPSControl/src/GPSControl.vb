@@ -253,8 +253,7 @@ Public Class GPSControl
         Dim GPRMCData() As String
         Dim GPGGAPacket As String
         Dim GPGGAData() As String
-        Dim x As Boolean
-        Dim GPSTimeString As String
+        Dim PacketsFound As Boolean
         Dim t As DateTime
         Dim Charloc As Integer 'Index of charcter position in a string
         Dim TDateString As String
@@ -267,10 +266,10 @@ Public Class GPSControl
         InputStr = InputStr & GPSData
         'If valid packets not found, pass through this code again when more data is added.
         'Valid data packets are GPRMC and GPGGA.
-        x = (InputStr.IndexOf("GPRMC") > 0) AndAlso (InputStr.IndexOf(Chr(13) & Chr(10), InputStr.IndexOf("GPRMC")) > 0) AndAlso (InputStr.IndexOf("GPGGA") > 0 AndAlso (InputStr.IndexOf(Chr(13) & Chr(10), InputStr.IndexOf("GPGGA")) > 0))
+        PacketsFound = (InputStr.IndexOf("GPRMC") > 0) AndAlso (InputStr.IndexOf(Chr(13) & Chr(10), InputStr.IndexOf("GPRMC")) > 0) AndAlso (InputStr.IndexOf("GPGGA") > 0 AndAlso (InputStr.IndexOf(Chr(13) & Chr(10), InputStr.IndexOf("GPGGA")) > 0))
         ' Each tag must be found after index 0 and be followed by a CR LF, so a sentence is only
         ' decoded once its line has ended. A tag at the very start of InputStr is not counted.
-        If x = True Then 'Both GPRMC and GPGGA packets are present
+        If PacketsFound = True Then 'Both GPRMC and GPGGA packets are present
 
             'Build GPRMC Packet
             GPRMCPacket = InputStr.Substring(InputStr.IndexOf("GPRMC"))
